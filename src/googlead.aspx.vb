@@ -661,6 +661,7 @@ Partial Class logins_googlead
             Else
                 Session("Authenticated") = ""
                 Authenticate.SendFailedLoginAttemptAlert(verifyLogin, "Manual AD and Google Authenticator")
+                AuthErrorMessage = "Login failed - please check user name and password"
                 StatusLabel.Text = System.Web.HttpUtility.HtmlEncode(AuthErrorMessage)
 
                 If Session("LoginFailureCount") >= Session("BruteForceAttempts") Then
