@@ -11,6 +11,12 @@ Public Class SignInPageTests
     End Sub
 
     <Fact>
+    Public Sub MaintenanceModeShowsANoticeInsteadOfThePage()
+        Browser.WithSetting("MaintenanceMode", True,
+            Sub() Assert.Equal("This site is down for maintenance. Please try again later.", New Browser("alice", "alice-pw").Open("/").Html))
+    End Sub
+
+    <Fact>
     Public Sub ANameWithoutAnAccountFails()
         Dim b As Browser = New Browser("alice", "alice-pw").Open("/").SignIn("", "nobody", "alice-pw", "123456")
         Assert.Equal("Login failed - please check user name and password", b.Status)
