@@ -7,7 +7,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 top=$PWD run=$PWD/.run
 
-pkgs="mono-complete mono-fastcgi-server4 nginx-light mariadb-server samba-ad-dc ldap-utils"
+pkgs="mono-complete mono-fastcgi-server4 nginx-light mariadb-server samba-ad-dc ldap-utils oathtool"
 dpkg -s $pkgs >/dev/null 2>&1 || { apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y $pkgs; }
 dotnet build src/App.vbproj -nologo -v:q
 
