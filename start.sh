@@ -42,7 +42,9 @@ for ((i = 0; i < ${#accounts[@]}; i += 2)); do
 done >"$run/htpasswd"
 fastcgi-mono-server4 /applications=/:"$top/src/" /socket=tcp:127.0.0.1:9000 >"$run/mono.log" 2>&1 &
 nginx -p "$top/" -c "$top/nginx.conf" &
-until curl -s -o /dev/null http://127.0.0.1:8080/ && (exec 3<>/dev/tcp/127.0.0.1/389) 2>/dev/null; do sleep 0.5; done
+until (exec 3<>/dev/tcp/127.0.0.1/8080 && exec 4<>/dev/tcp/127.0.0.1/9000 && exec 5<>/dev/tcp/127.0.0.1/389) 2>/dev/null; do
+    sleep 0.5
+done
 echo "Serving http://127.0.0.1:8080/"
 
 if [[ ${1-} == test ]]; then

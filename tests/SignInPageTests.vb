@@ -39,6 +39,12 @@ Public Class SignInPageTests
     End Sub
 
     <Fact>
+    Public Sub APostbackInAnExpiredSessionStartsAgain()
+        Dim Expired As New Browser("alice", "alice-pw") With {.Html = New Browser("alice", "alice-pw").Open("/").Html, .Url = "/logins/googlead.aspx"}
+        Assert.Equal("/", Expired.SignIn("", "alice", "alice-pw", "123456").Url)
+    End Sub
+
+    <Fact>
     Public Sub AnotherAuthenticationOptionSendsTheSessionToItsPage()
         Browser.WithSetting("AuthenticateUsingOption", "5",
             Sub() Assert.Equal("/logins/google.aspx?ReturnTo=x", New Browser("alice", "alice-pw").Open("/?ReturnTo=x").Url))
