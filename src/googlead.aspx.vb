@@ -15,7 +15,15 @@ Imports Passwordstate
 Partial Class logins_googlead
     Inherits System.Web.UI.Page
 
-    Public Shared Counter As Integer = 0
+    ' Kept in the view state, so each page's timer counts its own ticks.
+    Public Property Counter As Integer
+        Get
+            Return CInt(ViewState("Counter"))
+        End Get
+        Set(ByVal value As Integer)
+            ViewState("Counter") = value
+        End Set
+    End Property
 
 #Region "Page Events"
 
@@ -247,7 +255,11 @@ Partial Class logins_googlead
         End If
 
 
-        If Passwordstate.User.QueryUserExistsInUsersAccounts(Session("UserID")) = False Then
+        If Session("UserID") = "False" Then
+            ' UPNPreCheck found no single account for the name, and has already counted the failure
+            ' and set the status.
+            Timer1.Enabled = True
+        ElseIf Passwordstate.User.QueryUserExistsInUsersAccounts(Session("UserID")) = False Then
             Authenticate.SendFailedLoginAttemptAlert(Session("UserID"), "Manual AD and Google Authenticator")
             ' Every failure path calls the alert before comparing the failure count with the
             ' lockout threshold.
@@ -306,6 +318,12 @@ Partial Class logins_googlead
     End Sub
 
     Protected Sub LogonButton2_Click(ByVal sender As Object, ByVal e As EventArgs) Handles LogonButton2.Click
+
+        ' A form loaded before the lockout still posts here, so the lockout is checked before any
+        ' credentials.
+        If Session("LoginFailureCount") >= Session("BruteForceAttempts") Then
+            System.Web.HttpContext.Current.Response.Redirect("/error/bruteforcelockout.aspx", True)
+        End If
 
         ' The same form values decide the path here as on the first postback, so the account
         ' checked matches the one validated there.

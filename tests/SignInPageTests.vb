@@ -34,8 +34,16 @@ Public Class SignInPageTests
         For Attempt As Integer = 1 To 4
             Assert.Equal("Login failed - please check user name and password", b.SignIn("", "nobody", "x", "123456").Status)
         Next
+        Dim LoadedForm As String = b.Html
         Assert.Equal("/error/bruteforcelockout.aspx", b.SignIn("", "nobody", "x", "123456").Url)
         Assert.Equal("/error/bruteforcelockout.aspx", b.Open("/logins/googlead.aspx").Url)
+
+        ' The form loaded before the lockout still posts, and right credentials do not sign in. The
+        ' code is the next step's, which no other test uses.
+        Dim NextCode As String = New OtpNet.Totp(OtpNet.Base32Encoding.ToBytes("UJBRPPXMBL73Q3OY")).ComputeTotp(DateTime.UtcNow.AddSeconds(30))
+        b.Html = LoadedForm
+        b.Url = "/logins/googlead.aspx"
+        Assert.Equal("/error/bruteforcelockout.aspx", b.SignIn("", "carol", "carol-pw", NextCode).Url)
     End Sub
 
     <Fact>
