@@ -62,9 +62,9 @@ Public Class Browser
         Return If(FollowRedirect, Open(Url), Me)
     End Function
 
-    ''' <summary>The current Google Authenticator code for a sample key.</summary>
-    Public Shared Function Code(ByVal SecretKey As String) As String
-        Return New Totp(Base32Encoding.ToBytes(SecretKey)).ComputeTotp()
+    ''' <summary>The current Google Authenticator code for a sample key, or the one StepsAhead 30-second steps later.</summary>
+    Public Shared Function Code(ByVal SecretKey As String, Optional ByVal StepsAhead As Integer = 0) As String
+        Return New Totp(Base32Encoding.ToBytes(SecretKey)).ComputeTotp(DateTime.UtcNow.AddSeconds(30 * StepsAhead))
     End Function
 
     ''' <summary>Runs a statement on the site's database, values as @p0, @p1...; returns the first value.</summary>

@@ -40,10 +40,9 @@ Public Class SignInPageTests
 
         ' The form loaded before the lockout still posts, and right credentials do not sign in. The
         ' code is the next step's, which no other test uses.
-        Dim NextCode As String = New OtpNet.Totp(OtpNet.Base32Encoding.ToBytes("UJBRPPXMBL73Q3OY")).ComputeTotp(DateTime.UtcNow.AddSeconds(30))
         b.Html = LoadedForm
         b.Url = "/logins/googlead.aspx"
-        Assert.Equal("/error/bruteforcelockout.aspx", b.SignIn("", "carol", "carol-pw", NextCode).Url)
+        Assert.Equal("/error/bruteforcelockout.aspx", b.SignIn("", "carol", "carol-pw", Browser.Code("UJBRPPXMBL73Q3OY", 1)).Url)
     End Sub
 
     <Fact>
