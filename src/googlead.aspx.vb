@@ -136,7 +136,6 @@ Partial Class logins_googlead
     ''' </summary>
     Public Sub QueryADDomains(ByVal CookieDomain As String)
 
-        Dim ADDomainNetBIOS As String = ""
         Dim DomainCount As Integer = 0
         Dim dt As New DataTable
         Dim ConcatNetBios As String = ""
@@ -372,9 +371,6 @@ Partial Class logins_googlead
             Dim sArray() As String = ADAuthUserID.Split("\"c)
             Dim sAccountName As String = sArray(1)
             ADDomain = sArray(0)
-            Dim suserid As String = ""
-            Dim spwd As String = ""
-            Dim shost As String = ""
 
             Dim myConnection As OleDb.OleDbConnection
             Dim myCommand As OleDb.OleDbCommand
@@ -552,11 +548,6 @@ Partial Class logins_googlead
     ''' </summary>
     Public Function CheckGoogleTFSecretKeyExists() As Boolean
         Dim RetVal As Boolean = False
-        Dim GoogleAuthenticated As String = "False"
-        Dim IsValidPin As String = ""
-
-        Dim GoogleAuth As New TwoFactor.GoogleTOTP
-
 
         Authenticate.QueryUsersPasswordsKeys(HttpContext.Current.Session("UserID"))
 
@@ -575,8 +566,6 @@ Partial Class logins_googlead
         Session.Remove("APIKey")
         Session.Remove("RemoteSessionAPIKey")
         Session.Remove("OTPSecretKey")
-
-        GoogleAuth = Nothing
 
         Return RetVal
 
