@@ -32,7 +32,7 @@ Partial Class logins_googlead
         If Not Page.IsPostBack Then
 
             ' 1440 minutes, which is 24 hours.
-            Session.Timeout = "1440"
+            Session.Timeout = 1440
 
             litHead.Text = Environment.NewLine & Common.ReturnCSSStyling()
 
@@ -70,7 +70,7 @@ Partial Class logins_googlead
                 End If
 
                 ' An indexer on a cookie returns Nothing when the key is absent. QueryADDomains
-                ' calls ToString on its argument, so Nothing must not be passed.
+                ' calls ToLower on its argument, so Nothing must not be passed.
                 If Not CookieDomain Is Nothing Then
                     QueryADDomains(CookieDomain)
                 Else
@@ -88,7 +88,7 @@ Partial Class logins_googlead
             If Session("AutoPopManualUserID") = True Then
                 If Session("ShowDomainsLoginScreens") = True Then
                     Dim s As String = Session("UserID")
-                    Dim sArray() As String = s.ToString.Split("\"c)
+                    Dim sArray() As String = s.Split("\"c)
 
                     ' sArray is split before this test. A name without "\" yields one element, so
                     ' sArray(1) is read only when a backslash exists. For example "corp\jdoe"
@@ -152,7 +152,7 @@ Partial Class logins_googlead
                 i = New SearchContextItem(dr("ADDomainNetBIOS").ToString & "\", dr("ADDomainNetBIOS").ToString)
                 UserID.SearchContext.Items.Add(i)
 
-                If CookieDomain.ToString().ToLower() = dr("ADDomainNetBIOS").ToString().ToLower() Then
+                If CookieDomain.ToLower() = dr("ADDomainNetBIOS").ToString().ToLower() Then
                     SelectedDomainIndex = DomainCount
                     CheckDomain = True
                 End If
@@ -276,7 +276,7 @@ Partial Class logins_googlead
             System.Web.HttpContext.Current.Response.Redirect("/logins/creategoogletfsecretkey.aspx?" & System.Web.HttpContext.Current.Request.QueryString.ToString & "&NavFrom=googlead", True)
         Else
             Dim StartupScript As String = "clickLogonButton2();"
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", StartupScript.ToString, True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "CloseWindow", StartupScript, True)
         End If
     End Sub
 
@@ -509,8 +509,6 @@ Partial Class logins_googlead
     ''' strings.
     ''' </summary>
     Public Function AuthenticateGoogleVerificationCode() As String
-        Dim RetVal As String = "False"
-
         Dim GoogleAuth As New TwoFactor.GoogleTOTP
         Dim IsValidPin As String = ""
 
@@ -536,9 +534,7 @@ Partial Class logins_googlead
 
         GoogleAuth = Nothing
 
-        RetVal = IsValidPin
-
-        Return RetVal
+        Return IsValidPin
 
     End Function
 
