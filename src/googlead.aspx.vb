@@ -148,9 +148,9 @@ Partial Class logins_googlead
 
             For Each dr As DataRow In dt.Rows
 
-                Dim i As SearchContextItem
-                i = New SearchContextItem(dr("ADDomainNetBIOS").ToString & "\", dr("ADDomainNetBIOS").ToString)
-                UserID.SearchContext.Items.Add(i)
+                Dim DomainItem As SearchContextItem
+                DomainItem = New SearchContextItem(dr("ADDomainNetBIOS").ToString & "\", dr("ADDomainNetBIOS").ToString)
+                UserID.SearchContext.Items.Add(DomainItem)
 
                 If CookieDomain.ToLower() = dr("ADDomainNetBIOS").ToString().ToLower() Then
                     SelectedDomainIndex = DomainCount
@@ -163,9 +163,9 @@ Partial Class logins_googlead
         End If
         dt.Dispose()
 
-        Dim x As SearchContextItem
-        x = New SearchContextItem("Local Login Account\", "")
-        UserID.SearchContext.Items.Add(x)
+        Dim LocalItem As SearchContextItem
+        LocalItem = New SearchContextItem("Local Login Account\", "")
+        UserID.SearchContext.Items.Add(LocalItem)
 
         If CookieDomain <> "" Then
             If CheckDomain Then
@@ -374,7 +374,7 @@ Partial Class logins_googlead
 
             Dim myConnection As OleDb.OleDbConnection
             Dim myCommand As OleDb.OleDbCommand
-            Dim myReader2 As OleDb.OleDbDataReader
+            Dim myReader As OleDb.OleDbDataReader
 
             myConnection = New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             myConnection.Open()
@@ -386,19 +386,19 @@ Partial Class logins_googlead
             myCommand = New OleDb.OleDbCommand(scmd, myConnection)
             myCommand.Parameters.AddWithValue("@ADDomainNetBIOS", ADDomain)
 
-            myReader2 = myCommand.ExecuteReader()
-            If (myReader2.HasRows) Then
-                Do While (myReader2.Read())
-                    ADDomainLdap = myReader2("ADDomainLDAP")
-                    FQDN = myReader2("FQDN")
-                    If myReader2("LDAP").ToString = "False" Then
+            myReader = myCommand.ExecuteReader()
+            If (myReader.HasRows) Then
+                Do While (myReader.Read())
+                    ADDomainLdap = myReader("ADDomainLDAP")
+                    FQDN = myReader("FQDN")
+                    If myReader("LDAP").ToString = "False" Then
                         AuthTypeValue = 2
                         FQDN = FQDN & ":636"
                     End If
                 Loop
             End If
 
-            myReader2.Dispose()
+            myReader.Dispose()
             myCommand.Dispose()
             myConnection.Dispose()
 
